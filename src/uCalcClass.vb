@@ -4,7 +4,7 @@
 ' few methods pass 0 there instead. Define methods build text such as "Func:: ", "Op: " or "Var: "
 ' plus the caller's definition, then send it through the six-argument uCalc overload. Parse
 ' returns an integer item handle, which ucEval evaluates and then releases.
-Public Class uCalcClass
+Partial Public Class uCalcClass
     ''' <summary>
     ''' Set once in the constructor from ucNewThread(0); it is public, so a caller can reassign
     ''' it and redirect later calls.
