@@ -319,6 +319,7 @@ Again:
                 Return Define(c, TextArg, Nothing)
             Case 2 ' syntax rule "pattern ::= replacement", rank in MiscArg1
                 Dim k = TextArg.IndexOf("::=")
+                c.Err = 0
                 If k < 0 Then Return Fail(c, New CalcErr(1, TextArg))
                 c.Rules.Add(New Rule With {.Pat = Tokens(c, TextArg.Substring(0, k)), .Rep = TextArg.Substring(k + 3).Trim(), .Rank = MiscArg1})
                 c.Rules = c.Rules.OrderByDescending(Function(r) r.Rank).ToList()
